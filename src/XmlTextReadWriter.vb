@@ -33,16 +33,14 @@ Public class XmlTextReadWriter
 #End Region
     Sub New(ByVal inputFile As String)
         m_InputFile = inputFile
-        ' Output stays in the temporary file, because m_ReplaceFile is never set here.
+        m_ReplaceFile = True
         m_OutputStream = New System.IO.FileStream(m_tempOutputFile, FileMode.Create)
         InitializeComponents()
     End Sub
 
     Sub New(ByVal inputFile As String, ByVal outputFile As String)
         m_InputFile = inputFile
-        ' Only an exact string match counts as the same file; other spellings of one path are
-        ' opened as two files.
-        If inputFile = outputFile Then
+        If Path.GetFullPath(inputFile) = Path.GetFullPath(outputFile) Then
             outputFile = m_tempOutputFile
             m_ReplaceFile = True
         End If
@@ -110,9 +108,9 @@ Public class XmlTextReadWriter
                 Dim r() As DataRow
                 Dim row As DataRow
                 ' Single quotes are doubled so a name or value containing one stays a valid
-                ' DataTable filter literal. Rows match on attribute name and old value only, and
+                ' DataTable filter literal. Rows match on node, attribute name and old value, and
                 ' the first match wins.
-                r = m_tableOfChanges.Select("Attribute='" + Replace(m_reader.LocalName, "'", "''") + "' AND OldValue='" + Replace(m_reader.Value, "'", "''") + "'")
+                r = m_tableOfChanges.Select(dv.RowFilter + " AND Attribute='" + Replace(m_reader.LocalName, "'", "''") + "' AND OldValue='" + Replace(m_reader.Value, "'", "''") + "'")
                 If (r.Length > 0) Then
                     row = r(0)
                     m_writer.WriteString(row("NewValue").ToString)
@@ -120,14 +118,11 @@ Public class XmlTextReadWriter
                     m_writer.WriteString(m_reader.Value)
 
                 End If
+                m_writer.WriteEndAttribute()
             End While
         End If
         ' Returns the reader to the element so the next Read moves past it, not past an attribute.
         m_reader.MoveToElement()        'goes back to original element
-        ' Changes apply to one WriteAttributes call only, so AddAttributeChange must be called
-        ' again before each element that needs them.
-        m_tableOfChanges.Rows.Clear()
-        m_tableOfChanges.AcceptChanges()
     End Sub
 
     Protected Sub InitializeComponents()
