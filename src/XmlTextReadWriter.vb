@@ -35,7 +35,13 @@ Public class XmlTextReadWriter
         m_InputFile = inputFile
         m_ReplaceFile = True
         m_OutputStream = New System.IO.FileStream(m_tempOutputFile, FileMode.Create)
-        InitializeComponents()
+        ' The output file is closed again when the input cannot be read, so it is not left locked.
+        Try
+            InitializeComponents()
+        Catch
+            m_OutputStream.Close()
+            Throw
+        End Try
     End Sub
 
     Sub New(ByVal inputFile As String, ByVal outputFile As String)
@@ -45,7 +51,13 @@ Public class XmlTextReadWriter
             m_ReplaceFile = True
         End If
         m_OutputStream = New System.IO.FileStream(outputFile, FileMode.Create)
-        InitializeComponents()
+        ' The output file is closed again when the input cannot be read, so it is not left locked.
+        Try
+            InitializeComponents()
+        Catch
+            m_OutputStream.Close()
+            Throw
+        End Try
     End Sub
 
     Sub New(ByVal inputFile As String, ByVal outputStream As System.IO.Stream)
@@ -127,6 +139,7 @@ Public class XmlTextReadWriter
 
     Protected Sub InitializeComponents()
         m_tableOfChanges = New DataTable
+        m_tableOfChanges.CaseSensitive = True
         m_tableOfChanges.Columns.Add(New DataColumn("Node", GetType(String)))
         m_tableOfChanges.Columns.Add(New DataColumn("Attribute", GetType(String)))
         m_tableOfChanges.Columns.Add(New DataColumn("OldValue", GetType(String)))
@@ -137,7 +150,12 @@ Public class XmlTextReadWriter
 
         m_reader.WhitespaceHandling = WhitespaceHandling.None
         m_writer.Formatting = Formatting.Indented
-        m_reader.Read()
-        m_reader.MoveToContent()
+        Try
+            m_reader.Read()
+            m_reader.MoveToContent()
+        Catch
+            m_reader.Close()
+            Throw
+        End Try
     End Sub
 End Class

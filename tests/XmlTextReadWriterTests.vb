@@ -68,7 +68,9 @@ Public Class XmlTextReadWriterTests
     End Sub
 
     <Fact>
-    Sub MatchesQuotesAndKeepsTextAfterAttributes()
+    Sub MatchesQuotesAndCaseAndKeepsTextAfterAttributes()
+        Copy(New XmlTextReadWriter("in.xml", "out.xml"), "client", "name", "O'K", "no")
+        Assert.Contains("name=""o'k""", File.ReadAllText("out.xml"))
         Copy(New XmlTextReadWriter("in.xml", "out.xml"), "client", "name", "o'k", "it's")
         Assert.Contains("<client port=""80"" name=""it's"">text &amp; more</client>", File.ReadAllText("out.xml"))
     End Sub
