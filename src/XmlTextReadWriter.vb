@@ -3,7 +3,7 @@ Imports System.Xml
 Imports System.Data
 Imports System.IO
 
-Public class XmlTextReadWriter
+Public Class XmlTextReadWriter
     Private m_reader As XmlTextReader
     Private m_writer As XmlTextWriter
     Protected m_ReplaceFile As Boolean = False
